@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Drawing
 Imports System.Threading
-Imports System.Text.RegularExpressions
 Imports Xunit
 
 '--------------------------------------------------------------------------
