@@ -16,8 +16,7 @@ Public Class JobTests
 
     Sub New()
 
-        File.Delete(inFolder("commandFile.txt"))
-        File.Delete(inFolder("replyFile.txt"))
+        delete("commandFile.txt", "replyFile.txt")
         Dim info As New ProcessStartInfo("mono", "WindowsApplication1.exe")
         info.WorkingDirectory = folder
         info.UseShellExecute = False
@@ -47,7 +46,7 @@ Public Class JobTests
         Dim waited As Stopwatch = Stopwatch.StartNew
 
         If parm IsNot Nothing Then text = text + "<PARM>" + parm + "</PARM>"
-        File.Delete(inFolder("replyFile.txt"))
+        delete("replyFile.txt")
         File.WriteAllText(inFolder("command.tmp"), text)
         File.Move(inFolder("command.tmp"), inFolder("commandFile.txt"))
 
@@ -94,7 +93,7 @@ Public Class JobTests
         Thread.Sleep(1000)
         Assert.True(File.Exists(inFolder("commandFile.txt")))
         Assert.False(File.Exists(inFolder("replyFile.txt")))
-        File.Delete(inFolder("commandFile.txt"))
+        delete("commandFile.txt")
 
         Assert.Equal("OK", send("exit"))
         Assert.True(program.WaitForExit(10000))
