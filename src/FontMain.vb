@@ -109,15 +109,13 @@ Module FontMain
                 displayText(parmString, True)
 
             Case "createFontPage"
-                ' createFontPage traps its own errors once drawing starts, so failures there still
-                ' reply OK.
                 createFontPage(parmString)
 
         End Select
 
         ' Reached for every command name, including ones that match no Case, so an unknown command
-        ' still gets OK. Errors raised in a handler without its own error trap land at mainErr and
-        ' give ERROR.
+        ' still gets OK. Errors raised in a handler, or passed on by its own error trap, land at
+        ' mainErr and give ERROR.
         fileManager.fileWrite(replyFileName, "OK")
 
         Exit Sub
@@ -256,9 +254,11 @@ mainErr:
         Dim myFontStyle As FontStyle
         Dim myStringSize As SizeF
         Dim myGraphics As Graphics
+        Dim myNameFont As Font
 
         '---get the graphics object from the bitmap
         myGraphics = Graphics.FromImage(myBitmap)
+        On Error GoTo mainErr
         myFileManager = New fileManager
         myStringFormat = New StringFormat
 
@@ -278,7 +278,9 @@ mainErr:
 
             ' Sizes step down one point at a time from 32 and never go below 10. If no size fits
             ' inside 95% of the bitmap, the name is drawn at 10 and may spill past the edge.
-            myStringSize = myGraphics.MeasureString(fontName, New Font(fontName, myFontSize))
+            myNameFont = New Font(fontName, myFontSize)
+            myStringSize = myGraphics.MeasureString(fontName, myNameFont)
+            myNameFont.Dispose()
 
             If myStringSize.Width < 0.95 * myBitmap.Width And myStringSize.Height < 0.95 * myBitmap.Height Then
 
@@ -305,8 +307,10 @@ mainErr:
         myBrush = New SolidBrush(Color.Black)
 
         '-----draw the font name in its own font
-        myGraphics.DrawString(fontName, New Font(fontName, myFontSize), New SolidBrush(Color.Black), _
+        myNameFont = New Font(fontName, myFontSize)
+        myGraphics.DrawString(fontName, myNameFont, myBrush, _
                               New Point(myLabelOffsetX, myLabelOffsetY))
+        myNameFont.Dispose()
 
         '-----we draw one string for every style we find available in the font. At most
         '-----four styles are drawn, in the order regular, regular bold, italic, italic bold.
@@ -326,6 +330,7 @@ mainErr:
 
             '-----draw regular - render the regular font to the image
             myGraphics.DrawString("Regular", myStyleFont, myBrush, myPoint.X, myPoint.Y)
+            myStyleFont.Dispose()
             If myFontFamily.IsStyleAvailable(FontStyle.Bold) Then
                 '-----draw regular bold
                 myStyleCount = myStyleCount + 1
@@ -333,6 +338,7 @@ mainErr:
                 myFontStyle = FontStyle.Bold
                 myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
                 myGraphics.DrawString("Reg. Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
+                myStyleFont.Dispose()
             End If
         End If
 
@@ -344,12 +350,14 @@ mainErr:
             myFontStyle = FontStyle.Italic
             myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
             myGraphics.DrawString("Italic", myStyleFont, myBrush, myPoint.X, myPoint.Y)
+            myStyleFont.Dispose()
             If myFontFamily.IsStyleAvailable(FontStyle.Bold) Then
                 myStyleCount = myStyleCount + 1
                 myPoint = getPlacementPoint(myStyleCount, myBitmap.Height / 4, myBitmap.Width / 2)
                 myFontStyle = FontStyle.Bold + FontStyle.Italic
                 myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
                 myGraphics.DrawString("It. Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
+                myStyleFont.Dispose()
             End If
         End If
         '-----draw bold if neither regular nor italic was drawn
@@ -360,14 +368,24 @@ mainErr:
                 myFontStyle = FontStyle.Bold
                 myStyleFont = New Font(New FontFamily(myFontFamily.Name), 12, myFontStyle)
                 myGraphics.DrawString("Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
+                myStyleFont.Dispose()
             End If
         End If
 
         myBitmap.Save(selectedFontFile)
         myGraphics.Dispose()
+        myBitmap.Dispose()
+        myBrush.Dispose()
 
         ' This OK is written before processCommand writes its own OK.
         myFileManager.fileWrite(replyFileName, "OK")
+
+        Exit Sub
+
+mainErr:
+        myGraphics.Dispose()
+        myBitmap.Dispose()
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
     ''' <summary>
@@ -502,6 +520,8 @@ mainErr:
         Dim r As RectangleF
         Dim myFamily As FontFamily
 
+        On Error GoTo mainErr
+
         '-----get font and set up font measuring
         myStringFormat = StringFormat.GenericTypographic
         myFontSize = myGraphics.DpiY
@@ -605,7 +625,17 @@ mainErr:
         End If
 
         myGraphics.Dispose()
+        displayBitmap.Dispose()
+        myFontPath.Dispose()
+        displayRegion.Dispose()
+        myTransform.Dispose()
 
+        Exit Sub
+
+mainErr:
+        myGraphics.Dispose()
+        displayBitmap.Dispose()
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
     ''' <summary>
@@ -662,8 +692,13 @@ mainErr:
         displayBitmap = New Bitmap(fontListingErased)
         gr = Graphics.FromImage(displayBitmap)
 
+        ' From here any error, such as zero columns or rows or last pointing past the end of the
+        ' list, jumps to mainErr, which frees the bitmap and passes the error on: no bitmap is
+        ' saved and processCommand replies ERROR.
+        On Error GoTo mainErr
+
         ' Integer assignment rounds, so 500 pixels over 3 columns gives 167. Zero columns or rows
-        ' overflows the Integer here, before error trapping starts, and the reply is ERROR.
+        ' overflows the Integer here.
         blockWidth = displayBitmap.Width / nrCols
         blockHeight = displayBitmap.Height / nrRows
 
@@ -683,10 +718,6 @@ mainErr:
 
         '---for each font name write the name to the page
 
-        On Error GoTo mainErr
-
-        ' From here any error, such as last pointing past the end of the list, jumps to mainErr.
-        ' No bitmap is saved, no reply is written here, and processCommand then replies OK.
         For fontIdx = startFontPage To finishFontPage
             fontName = fonts(fontIdx)
 
@@ -704,8 +735,10 @@ mainErr:
                 myPen = New Pen(Brushes.LightGray)
 
                 gr.DrawRectangle(myPen, posX, posY, blockWidth, blockHeight)
-                gr.DrawString(fontName, myFont, New SolidBrush(Color.Black), _
+                gr.DrawString(fontName, myFont, Brushes.Black, _
                               New Point(posX + 2, posY + (blockHeight / 4)))
+                myFont.Dispose()
+                myPen.Dispose()
 
                 posCol = posCol + 1
             End If
@@ -713,6 +746,7 @@ mainErr:
 
         displayBitmap.Save(fontListing)
         gr.Dispose()
+        displayBitmap.Dispose()
 
         myFileManager.fileWrite(replyFileName, "OK")
 
@@ -720,6 +754,9 @@ mainErr:
 
 mainErr:
         errorString = Err.Description
+        gr.Dispose()
+        displayBitmap.Dispose()
+        Err.Raise(Err.Number, , errorString)
     End Sub
 
     '-----file paths

@@ -12,17 +12,20 @@ Public Class Serializer
     '--------------------------------------------------------------------------
     Sub serializeObject(ByVal sFileName As String, ByVal o As Object)
 
-        ' Open a file to write the serialized data to
-        Dim sw As New StreamWriter(sFileName)
-
-        ' Create the serializer for the object's type and write the object
+        ' Create the serializer for the object's type before the file is opened, so a type it
+        ' cannot handle leaves the file as it was
         Dim x As New XmlSerializer(o.GetType)
         ' o must not be Nothing, since its runtime type picks the serializer, and that type needs
         ' a public parameterless constructor.
-        x.Serialize(sw, o)
 
-        ' Close the file.
-        sw.Close()
+        ' Open a file to write the serialized data to, and write the object
+        Dim sw As New StreamWriter(sFileName)
+        Try
+            x.Serialize(sw, o)
+        Finally
+            ' Close the file, even when writing failed.
+            sw.Close()
+        End Try
 
     End Sub
 
@@ -41,10 +44,12 @@ Public Class Serializer
         Dim sr As New StreamReader(sFileName)
 
         ' Read the data and construct the element
-        o = deserializer.Deserialize(sr)
-
-        ' Close the file
-        sr.Close()
+        Try
+            o = deserializer.Deserialize(sr)
+        Finally
+            ' Close the file, even when reading failed
+            sr.Close()
+        End Try
 
     End Sub
 

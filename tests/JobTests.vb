@@ -174,6 +174,7 @@ Public Class JobTests
         Assert.Equal(0, darkPixels("fontListingErased.bmp"))
 
         Assert.Equal("ERROR", send("createFontPage", "0,1,0,2"))
+        Assert.Equal("ERROR", send("createFontPage", "0,100000,2,2"))
 
     End Sub
 
