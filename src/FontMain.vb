@@ -513,10 +513,10 @@ mainErr:
         Dim displayRegion As GraphicsPath
         Dim displayRectangle As Rectangle
         Dim scale As Single
-        Dim myPointF As New Point(20, 20)
+        Dim myOrigin As New Point(20, 20)
         Dim myStringFormat As StringFormat
         Dim myFontSize As Single
-        Dim myMaxStringWidth As Integer
+        Dim myEmSize As Integer
         Dim r As RectangleF
         Dim myFamily As FontFamily
 
@@ -525,7 +525,7 @@ mainErr:
         '-----get font and set up font measuring
         myStringFormat = StringFormat.GenericTypographic
         myFontSize = myGraphics.DpiY
-        myMaxStringWidth = 200
+        myEmSize = 200
 
 
         myFamily = New FontFamily(myFontName)
@@ -537,15 +537,15 @@ mainErr:
         myFontStyle = FontStyle.Regular
         ' The mask bits equal the FontStyle values, so 3 gives bold italic and 12 gives underline
         ' and strikeout. Adding works because each flag is added at most once.
-        If (ModGlobal.myFontStyle And 2) = 2 Then myFontStyle = myFontStyle + FontStyle.Italic
-        If (ModGlobal.myFontStyle And 1) = 1 Then myFontStyle = myFontStyle + FontStyle.Bold
-        If (ModGlobal.myFontStyle And 4) = 4 Then myFontStyle = myFontStyle + FontStyle.Underline
-        If (ModGlobal.myFontStyle And 8) = 8 Then myFontStyle = myFontStyle + FontStyle.Strikeout
+        If (ModGlobal.myFontStyle And FontStyle.Italic) = FontStyle.Italic Then myFontStyle = myFontStyle + FontStyle.Italic
+        If (ModGlobal.myFontStyle And FontStyle.Bold) = FontStyle.Bold Then myFontStyle = myFontStyle + FontStyle.Bold
+        If (ModGlobal.myFontStyle And FontStyle.Underline) = FontStyle.Underline Then myFontStyle = myFontStyle + FontStyle.Underline
+        If (ModGlobal.myFontStyle And FontStyle.Strikeout) = FontStyle.Strikeout Then myFontStyle = myFontStyle + FontStyle.Strikeout
 
         Dim myFontPath As New GraphicsPath
         ' The outline is built at an em size of 200 from (20, 20). Its absolute size and position
         ' do not matter, because the transform below rescales and recentres it.
-        myFontPath.AddString(dispText, myFamily, myFontStyle, myMaxStringWidth, myPointF, myStringFormat)
+        myFontPath.AddString(dispText, myFamily, myFontStyle, myEmSize, myOrigin, myStringFormat)
         displayRegion = New GraphicsPath
 
         '-----scale it all
@@ -591,7 +591,7 @@ mainErr:
         '------------for pick up by the calling module, for displays that
         '------------support a graphics mode
 
-        Dim myPathData As New PathData
+        Dim myPathData As PathData
 
         If savePointsData = True Then
 
