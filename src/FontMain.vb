@@ -163,7 +163,7 @@ mainErr:
                         ' Only names with every style reach fontList.txt, so positions there, as
                         ' used by createFontPage, count only those fonts, while keysArrayNo counts
                         ' every valid name.
-                        If getStyles(myFamily.Name) Then fontListString = appendString(fontListString, myFamily.Name, vbNewLine)
+                        If hasAllStyles(myFamily.Name) Then fontListString = appendString(fontListString, myFamily.Name, vbNewLine)
                         debugFontListString = appendString _
                                 (debugFontListString, keysArrayNo.ToString + " " + myFamily.Name + getStylesString(myFamily.Name), vbNewLine)
                         keysArrayNo = keysArrayNo + 1
@@ -422,39 +422,39 @@ mainErr:
     ''' True only if all five styles are available. getFontList uses this to decide which names
     ''' reach fontList.txt.
     ''' </summary>
-    Private Function getStyles(ByVal fontName As String) As Boolean
+    Private Function hasAllStyles(ByVal fontName As String) As Boolean
         '-----check that all styles are available
-        Dim myFont As New FontFamily(fontName)
+        Dim myFontFamily As New FontFamily(fontName)
 
-        getStyles = myFont.IsStyleAvailable(FontStyle.Regular)
-        getStyles = getStyles And myFont.IsStyleAvailable(FontStyle.Italic)
-        getStyles = getStyles And myFont.IsStyleAvailable(FontStyle.Bold)
-        getStyles = getStyles And myFont.IsStyleAvailable(FontStyle.Underline)
-        getStyles = getStyles And myFont.IsStyleAvailable(FontStyle.Strikeout)
+        hasAllStyles = myFontFamily.IsStyleAvailable(FontStyle.Regular)
+        hasAllStyles = hasAllStyles And myFontFamily.IsStyleAvailable(FontStyle.Italic)
+        hasAllStyles = hasAllStyles And myFontFamily.IsStyleAvailable(FontStyle.Bold)
+        hasAllStyles = hasAllStyles And myFontFamily.IsStyleAvailable(FontStyle.Underline)
+        hasAllStyles = hasAllStyles And myFontFamily.IsStyleAvailable(FontStyle.Strikeout)
 
     End Function
 
     Private Function getStylesString(ByVal fontName As String) As String
         '-----create styles string
-        Dim myFont As New FontFamily(fontName)
+        Dim myFontFamily As New FontFamily(fontName)
         ' Gives '|' followed by five digits, 1 for available, in the order regular, italic, bold,
         ' underline, strikeout. For example, '|10100' means regular and bold only.
         Dim myStylesString As String = "|"
 
         '-----append availability codes to string
-        If myFont.IsStyleAvailable(FontStyle.Regular) _
+        If myFontFamily.IsStyleAvailable(FontStyle.Regular) _
           Then myStylesString = myStylesString + "1" Else myStylesString = myStylesString + "0"
 
-        If myFont.IsStyleAvailable(FontStyle.Italic) _
+        If myFontFamily.IsStyleAvailable(FontStyle.Italic) _
           Then myStylesString = myStylesString + "1" Else myStylesString = myStylesString + "0"
 
-        If myFont.IsStyleAvailable(FontStyle.Bold) _
+        If myFontFamily.IsStyleAvailable(FontStyle.Bold) _
           Then myStylesString = myStylesString + "1" Else myStylesString = myStylesString + "0"
 
-        If myFont.IsStyleAvailable(FontStyle.Underline) _
+        If myFontFamily.IsStyleAvailable(FontStyle.Underline) _
           Then myStylesString = myStylesString + "1" Else myStylesString = myStylesString + "0"
 
-        If myFont.IsStyleAvailable(FontStyle.Strikeout) _
+        If myFontFamily.IsStyleAvailable(FontStyle.Strikeout) _
           Then myStylesString = myStylesString + "1" Else myStylesString = myStylesString + "0"
 
         Return myStylesString
