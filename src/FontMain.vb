@@ -326,7 +326,7 @@ mainErr:
 
             styleExists = False
             myFontStyle = FontStyle.Regular
-            myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
+            myStyleFont = New Font(myFontFamily, 11, myFontStyle)
 
             '-----draw regular - render the regular font to the image
             myGraphics.DrawString("Regular", myStyleFont, myBrush, myPoint.X, myPoint.Y)
@@ -336,7 +336,7 @@ mainErr:
                 myStyleCount = myStyleCount + 1
                 myPoint = getPlacementPoint(myStyleCount, myBitmap.Height / 4, myBitmap.Width / 2)
                 myFontStyle = FontStyle.Bold
-                myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
+                myStyleFont = New Font(myFontFamily, 11, myFontStyle)
                 myGraphics.DrawString("Reg. Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
                 myStyleFont.Dispose()
             End If
@@ -348,14 +348,14 @@ mainErr:
             myPoint = getPlacementPoint(myStyleCount, myBitmap.Height / 4, myBitmap.Width / 2)
             styleExists = False
             myFontStyle = FontStyle.Italic
-            myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
+            myStyleFont = New Font(myFontFamily, 11, myFontStyle)
             myGraphics.DrawString("Italic", myStyleFont, myBrush, myPoint.X, myPoint.Y)
             myStyleFont.Dispose()
             If myFontFamily.IsStyleAvailable(FontStyle.Bold) Then
                 myStyleCount = myStyleCount + 1
                 myPoint = getPlacementPoint(myStyleCount, myBitmap.Height / 4, myBitmap.Width / 2)
                 myFontStyle = FontStyle.Bold + FontStyle.Italic
-                myStyleFont = New Font(New FontFamily(myFontFamily.Name), 11, myFontStyle)
+                myStyleFont = New Font(myFontFamily, 11, myFontStyle)
                 myGraphics.DrawString("It. Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
                 myStyleFont.Dispose()
             End If
@@ -366,7 +366,7 @@ mainErr:
                 myStyleCount = myStyleCount + 1
                 myPoint = getPlacementPoint(myStyleCount, myBitmap.Height / 4, myBitmap.Width / 2)
                 myFontStyle = FontStyle.Bold
-                myStyleFont = New Font(New FontFamily(myFontFamily.Name), 12, myFontStyle)
+                myStyleFont = New Font(myFontFamily, 12, myFontStyle)
                 myGraphics.DrawString("Bold", myStyleFont, myBrush, myPoint.X, myPoint.Y)
                 myStyleFont.Dispose()
             End If
@@ -468,13 +468,12 @@ mainErr:
         'so that any subsequent displayText calls use the new font and style.
 
         Dim bits() As String
-        Dim displayParmString As String = fontParmString
 
 
         ' A parameter without '~' has no bits(1) and raises an error, which processCommand reports
         ' as ERROR. The style number is a bit mask decoded in displayText, for example 'Name~3'
         ' for bold italic.
-        bits = displayParmString.Split("~")
+        bits = fontParmString.Split("~")
         myFontName = bits(0)
         myFontStyle = Val(bits(1))
 
