@@ -60,15 +60,15 @@ Public Class Serializer
     Function toXMLString(ByVal o As Object) As String
 
         Dim sw As New StringWriter
-        Dim o1 As String
+        Dim xmlString As String
         Dim x As New XmlSerializer(o.GetType)
         x.Serialize(sw, o)
 
         ' Close the writer.
-        o1 = sw.ToString
+        xmlString = sw.ToString
         sw.Close()
 
-        Return o1
+        Return xmlString
 
     End Function
 
