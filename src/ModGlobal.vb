@@ -9,7 +9,7 @@ Module ModGlobal
     ''' <summary>
     ''' Only CR and LF are trimmed, so a command file holding just spaces is not treated as empty.
     ''' </summary>
-    Public TRIMS() As Char = {Chr(10), Chr(13)}
+    Public TRIMS() As Char = {ControlChars.Lf, ControlChars.Cr}
     Public Const DL = "~"
 
 
